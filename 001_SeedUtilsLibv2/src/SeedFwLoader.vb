@@ -779,7 +779,7 @@ Public Class SeedFwLoader
             Using memoryStream As New MemoryStream(CipherData)
                 Using cryptoStream As New CryptoStream(memoryStream, decryptor, CryptoStreamMode.Read)
                     decryptedByteCount = cryptoStream.Read(Decrypted, 0, Decrypted.Length)
-                    decryptedByteCount = cryptoStream.Read(tmp, 0, tmp.Length)
+                    decryptedByteCount = cryptoStream.ReadAtLeast(tmp, tmp.Length, False)
                     memoryStream.Close()
                     cryptoStream.Close()
                 End Using
