@@ -70,7 +70,6 @@ Public Class SeedRta
     End Function
 
     Public Function StartRTA(ByVal DevIndex As Integer, ByVal RecCh As Integer) As String Implements IRta.StartRTA
-        StopRTA()
         Return Start(DevIndex, RecCh, Nothing)
     End Function
 
@@ -91,7 +90,6 @@ Public Class SeedRta
             Return "MaxAbsFiltGainStep must be at least 1"
         End If
 
-        StopRTA()
         Dim Noise As New SignalGenerator(AsioDriver.SampleRate, GetAsioOutChannelCount(DevIndex))
         Noise.Type = SignalGeneratorType.Pink
         Dim Message As String = Start(DevIndex, RecCh, Noise)
@@ -147,10 +145,11 @@ Public Class SeedRta
     End Function
 
     ''' <summary>
-    ''' Starts analysing input RecCh of driver DevIndex while the driver plays Output (or
+    ''' Stops a running driver, then starts analysing input RecCh of driver DevIndex while it plays Output (or
     ''' nothing); returns "" or what is wrong.
     ''' </summary>
     Private Function Start(ByVal DevIndex As Integer, ByVal RecCh As Integer, ByVal Output As ISampleProvider) As String
+        StopRTA()
         Dim Driver As AsioDriver = OpenDriver(DevIndex)
         If Driver Is Nothing Then
             Return "No ASIO driver with index " & DevIndex
