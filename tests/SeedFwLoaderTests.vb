@@ -41,7 +41,7 @@ Public Class SeedFwLoaderTests
     End Sub
 
     <Fact>
-    Public Sub TcpLoadOfSingleImageWithStxF5()
+    Public Sub TcpLoadOfSingleImageWithStxF5AndAnswersInTwoPieces()
         Dim Fw As String = Path.GetTempFileName(), Got As String = Path.GetTempFileName()
         Dim Img As Byte() = Image(136 * 5)
         File.WriteAllBytes(Fw, Encrypt(255, Img))
@@ -49,7 +49,7 @@ Public Class SeedFwLoaderTests
         Loader.Init(Seed)
         Loader.SetMsgStx(&HF5)
 
-        Using Device As Process = StartDevice(Got & " tcp 127.0.0.1 stx F5")
+        Using Device As Process = StartDevice(Got & " tcp 127.0.0.1 stx F5 split")
             Assert.Equal(0, Loader.LoadSFU_TCP(Fw, "127.0.0.1"))
             Device.WaitForExit()
         End Using
@@ -58,7 +58,24 @@ Public Class SeedFwLoaderTests
         Using Device As Process = StartDevice(Got & " tcp 127.0.0.1")
             Assert.Equal(1, Loader.LoadSFU_TCP(Fw, "127.0.0.1"))
             Device.Kill()
+            Device.WaitForExit()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TcpConnectAfterAFailedWriteConnectsAgain()
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Dim Tcp As New SeedUtilsLibv2.SeedTCP
+        Assert.Equal(0, Tcp.Connect("127.0.0.1", Port, 2000))
+        Listener.AcceptTcpClient().Close()
+        While Tcp.WriteCommand(New Byte(12) {}) = 0
+            Threading.Thread.Sleep(10)
+        End While
+        Assert.Equal(0, Tcp.Connect("127.0.0.1", Port, 2000))
+        Assert.True(Listener.Pending())
+        Listener.Stop()
     End Sub
 
     <Fact>

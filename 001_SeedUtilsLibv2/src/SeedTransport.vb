@@ -236,6 +236,7 @@ Public Class SeedTCP
             Stream.Write(cmdBuf, 0, cmdBuf.Length)
             Return COMMAND_SUCCESS
         Catch ex As Exception
+            Disconnect()
             Return COMMAND_TIMEOUT
         End Try
 
@@ -249,8 +250,9 @@ Public Class SeedTCP
         Try
             ' The timeout is set on every call because it stays on the stream for later reads.
             Stream.ReadTimeout = msTimeout
-            Stream.Read(cmdBuf, 0, cmdBuf.Length)
+            Stream.ReadExactly(cmdBuf, 0, cmdBuf.Length)
         Catch ex As Exception
+            Disconnect()
             Return COMMAND_TIMEOUT
         End Try
 

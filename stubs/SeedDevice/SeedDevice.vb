@@ -1,12 +1,14 @@
 ' Stand-in for a Seed device (no hardware here): it plays the device's side of the firmware
 ' load protocol exactly as SeedFwLoader writes it, and no more.
-' SeedDevice <output file> tcp <address> | serial <path> [stx <hex>] [maxcmd <n>]
+' SeedDevice <output file> tcp <address> | serial <path> [stx <hex>] [maxcmd <n>] [split]
 ' It listens on TCP port 1001 at <address> or opens the serial port <path>, and on the
 ' completion message writes all program data it received to <output file> and exits.
+' With split, each answer goes out in two pieces 50 ms apart.
 Module SeedDevice
 
     Dim Stx As Byte = &HF0
     Dim MaxCmdLen As Integer = 141
+    Dim Split As Boolean
     Dim Received As New List(Of Byte)
 
     Function Main(ByVal args As String()) As Integer
@@ -14,6 +16,7 @@ Module SeedDevice
             If args(i) = "stx" Then Stx = Convert.ToByte(args(i + 1), 16)
             If args(i) = "maxcmd" Then MaxCmdLen = CInt(args(i + 1))
         Next
+        Split = args.Contains("split")
 
         If args(1) = "tcp" Then
             Dim Listener As New TcpListener(IPAddress.Parse(args(2)), 1001)
@@ -74,7 +77,13 @@ Module SeedDevice
                     Rsp(4) = CheckSum And &HFF
                 End If
 
-                s.Write(Rsp, 0, Rsp.Length)
+                If Split Then
+                    s.Write(Rsp, 0, 6)
+                    Threading.Thread.Sleep(50)
+                    s.Write(Rsp, 6, 7)
+                Else
+                    s.Write(Rsp, 0, Rsp.Length)
+                End If
             Loop
         Catch ex As Exception
             Return False
