@@ -60,7 +60,7 @@ Public Class SeedFwLoader
         IsEncrypted = True
 
         For j As Integer = 0 To 255
-            If Bin(j) <> j Then
+            If j >= Bin.Length OrElse Bin(j) <> j Then
                 IsEncrypted = False
             End If
         Next
@@ -249,7 +249,10 @@ Public Class SeedFwLoader
 
         End If
 
-        SendFwUpdateCompletion(USB_CONNECTION)
+        If SendFwUpdateCompletion(USB_CONNECTION) > 0 Then
+            RaiseEvent FwLoadProgress(6, "", 0)
+            Return 6
+        End If
 
         RaiseEvent FwLoadProgress(0, "Firmware successfully loaded", 100)
 
@@ -283,7 +286,7 @@ Public Class SeedFwLoader
         IsEncrypted = True
 
         For j As Integer = 0 To 255
-            If Bin(j) <> j Then
+            If j >= Bin.Length OrElse Bin(j) <> j Then
                 IsEncrypted = False
             End If
         Next
@@ -471,7 +474,10 @@ Public Class SeedFwLoader
             Next
 
         End If
-        SendFwUpdateCompletion(TCP_CONNECTION)
+        If SendFwUpdateCompletion(TCP_CONNECTION) > 0 Then
+            RaiseEvent FwLoadProgress(6, "", 0)
+            Return 6
+        End If
 
         RaiseEvent FwLoadProgress(0, "Firmware successfully loaded", 100)
         TCP.Disconnect()
