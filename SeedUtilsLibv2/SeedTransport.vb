@@ -230,8 +230,6 @@ Public Class SeedTCP
 
     Public Function WriteCommand(ByRef cmdBuf As Byte()) As Integer
 
-        Dim returnCode As Integer = 0
-
         Try
             Stream.Write(cmdBuf, 0, cmdBuf.Length)
             Return COMMAND_SUCCESS
@@ -245,8 +243,6 @@ Public Class SeedTCP
 
     Public Function ReadCommandResponse(ByRef cmdBuf As Byte(), ByVal msTimeout As Integer) As Integer
 
-        Dim returnCode As Integer = 0
-
         Try
             ' The timeout is set on every call because it stays on the stream for later reads.
             Stream.ReadTimeout = msTimeout
@@ -256,7 +252,7 @@ Public Class SeedTCP
             Return COMMAND_TIMEOUT
         End Try
 
-        Return returnCode
+        Return COMMAND_SUCCESS
     End Function
 
 End Class
