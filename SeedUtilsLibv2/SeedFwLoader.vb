@@ -40,11 +40,11 @@ Public Class SeedFwLoader
         Dim Bin() As Byte
         Dim IsEncrypted As Boolean
 
-        Dim ECode_SendFirmwDowmloadRequest As Integer
+        Dim ECode_SendFwUpdateRequest As Integer
         Dim ECode_SendProgramDataBlock As Integer
 
-        Dim EncryptedFWHandle As UInteger
-        Dim EncryptedFWLaptpHandle As UInteger
+        Dim EncryptedFWLength As UInteger
+        Dim EncryptedFWLaptopLength As UInteger
 
         If _Seed = 0 Then
             Return 5
@@ -83,16 +83,16 @@ Public Class SeedFwLoader
                 Return 5
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendDummyCommand(USB_CONNECTION)
+            ECode_SendFwUpdateRequest = SendDummyCommand(USB_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(USB_CONNECTION)
+            ECode_SendFwUpdateRequest = SendFwUpdateRequest(USB_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 USB.Disconnect()
                 RaiseEvent FwLoadProgress(0, "Device reboot ...", 0)
                 Thread.Sleep(4000)
@@ -109,21 +109,21 @@ Public Class SeedFwLoader
                     End If
                 Loop
 
-                ECode_SendFirmwDowmloadRequest = SendDummyCommand(USB_CONNECTION)
+                ECode_SendFwUpdateRequest = SendDummyCommand(USB_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(1, "", 0)
                     Return 1
                 End If
 
-                ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(USB_CONNECTION)
+                ECode_SendFwUpdateRequest = SendFwUpdateRequest(USB_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(6, "", 0)
                     Return 6
                 End If
 
-            ElseIf ECode_SendFirmwDowmloadRequest < 0 Then
+            ElseIf ECode_SendFwUpdateRequest < 0 Then
                 RaiseEvent FwLoadProgress(8, "", 0)
                 Return 8
             End If
@@ -141,30 +141,30 @@ Public Class SeedFwLoader
             Next
         Else
             'Firmware is encrypted
-            EncryptedFWLaptpHandle = System.BitConverter.ToUInt32(Bin, &H100)
-            EncryptedFWHandle = System.BitConverter.ToUInt32(Bin, &H104)
+            EncryptedFWLaptopLength = System.BitConverter.ToUInt32(Bin, &H100)
+            EncryptedFWLength = System.BitConverter.ToUInt32(Bin, &H104)
 
-            ReDim ProgramData(EncryptedFWLaptpHandle - 1)
+            ReDim ProgramData(EncryptedFWLaptopLength - 1)
             For j As Integer = 0 To ProgramData.Length - 1
                 ProgramData(j) = Bin(j + &H108)
             Next
 
-            Dim CIpherTextBytesLaptop As Byte()
+            Dim PlainTextBytesLaptop As Byte()
             Try
-                CIpherTextBytesLaptop = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
+                PlainTextBytesLaptop = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
             Catch ex As Exception
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End Try
 
-            ReDim ProgramData(EncryptedFWHandle - 1)
+            ReDim ProgramData(EncryptedFWLength - 1)
             For j As Integer = 0 To ProgramData.Length - 1
-                ProgramData(j) = Bin(j + &H108 + EncryptedFWLaptpHandle)
+                ProgramData(j) = Bin(j + &H108 + EncryptedFWLaptopLength)
             Next
 
-            Dim CIpherTextBytes As Byte()
+            Dim PlainTextBytes As Byte()
             Try
-                CIpherTextBytes = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
+                PlainTextBytes = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
             Catch ex As Exception
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
@@ -178,16 +178,16 @@ Public Class SeedFwLoader
                 Return 5
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendDummyCommand(USB_CONNECTION)
+            ECode_SendFwUpdateRequest = SendDummyCommand(USB_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(USB_CONNECTION)
+            ECode_SendFwUpdateRequest = SendFwUpdateRequest(USB_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 USB.Disconnect()
                 RaiseEvent FwLoadProgress(0, "Device reboot ...", 0)
                 Thread.Sleep(4000)
@@ -204,31 +204,31 @@ Public Class SeedFwLoader
                     End If
                 Loop
 
-                ECode_SendFirmwDowmloadRequest = SendDummyCommand(USB_CONNECTION)
+                ECode_SendFwUpdateRequest = SendDummyCommand(USB_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(1, "", 0)
                     Return 1
                 End If
 
-                ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(USB_CONNECTION)
+                ECode_SendFwUpdateRequest = SendFwUpdateRequest(USB_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(6, "", 0)
                     Return 6
                 End If
 
-            ElseIf ECode_SendFirmwDowmloadRequest < 0 Then
+            ElseIf ECode_SendFwUpdateRequest < 0 Then
                 RaiseEvent FwLoadProgress(8, "", 0)
                 Return 8
             End If
 
             'Send firmware image
             RaiseEvent FwLoadProgress(0, "Start loading ...", 0)
-            For j As Integer = 0 To CIpherTextBytesLaptop.Length - 136 Step 136
-                ECode_SendProgramDataBlock = SendProgramDataBlock(USB_CONNECTION, CIpherTextBytesLaptop, j)
+            For j As Integer = 0 To PlainTextBytesLaptop.Length - 136 Step 136
+                ECode_SendProgramDataBlock = SendProgramDataBlock(USB_CONNECTION, PlainTextBytesLaptop, j)
                 If ECode_SendProgramDataBlock = 0 Then
-                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", j / (EncryptedFWLaptpHandle + EncryptedFWHandle) * 100)
+                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", j / (EncryptedFWLaptopLength + EncryptedFWLength) * 100)
                 Else
                     RaiseEvent FwLoadProgress(ECode_SendProgramDataBlock, "", 0)
                     Return ECode_SendProgramDataBlock
@@ -237,10 +237,10 @@ Public Class SeedFwLoader
 
             SendFwUpdateHalfCompletion(USB_CONNECTION)
 
-            For j As Integer = 0 To CIpherTextBytes.Length - 136 Step 136
-                ECode_SendProgramDataBlock = SendProgramDataBlock(USB_CONNECTION, CIpherTextBytes, j)
+            For j As Integer = 0 To PlainTextBytes.Length - 136 Step 136
+                ECode_SendProgramDataBlock = SendProgramDataBlock(USB_CONNECTION, PlainTextBytes, j)
                 If ECode_SendProgramDataBlock = 0 Then
-                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", (j + EncryptedFWLaptpHandle) / (EncryptedFWLaptpHandle + EncryptedFWHandle) * 100)
+                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", (j + EncryptedFWLaptopLength) / (EncryptedFWLaptopLength + EncryptedFWLength) * 100)
                 Else
                     RaiseEvent FwLoadProgress(ECode_SendProgramDataBlock, "", 0)
                     Return ECode_SendProgramDataBlock
@@ -266,11 +266,11 @@ Public Class SeedFwLoader
         Dim Bin() As Byte
         Dim IsEncrypted As Boolean
 
-        Dim ECode_SendFirmwDowmloadRequest As Integer
+        Dim ECode_SendFwUpdateRequest As Integer
         Dim ECode_SendProgramDataBlock As Integer
 
-        Dim EncryptedFWHandle As UInteger
-        Dim EncryptedFWLaptpHandle As UInteger
+        Dim EncryptedFWLength As UInteger
+        Dim EncryptedFWLaptopLength As UInteger
 
         If _Seed = 0 Then
             Return 5
@@ -309,16 +309,16 @@ Public Class SeedFwLoader
                 Return 5
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendDummyCommand(TCP_CONNECTION)
+            ECode_SendFwUpdateRequest = SendDummyCommand(TCP_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(TCP_CONNECTION)
+            ECode_SendFwUpdateRequest = SendFwUpdateRequest(TCP_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 TCP.Disconnect()
                 RaiseEvent FwLoadProgress(0, "Device reboot ...", 0)
 
@@ -335,21 +335,21 @@ Public Class SeedFwLoader
                     End If
                 Loop
 
-                ECode_SendFirmwDowmloadRequest = SendDummyCommand(TCP_CONNECTION)
+                ECode_SendFwUpdateRequest = SendDummyCommand(TCP_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(1, "", 0)
                     Return 1
                 End If
 
-                ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(TCP_CONNECTION)
+                ECode_SendFwUpdateRequest = SendFwUpdateRequest(TCP_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(6, "", 0)
                     Return 6
                 End If
 
-            ElseIf ECode_SendFirmwDowmloadRequest < 0 Then
+            ElseIf ECode_SendFwUpdateRequest < 0 Then
                 RaiseEvent FwLoadProgress(8, "", 0)
                 Return 8
             End If
@@ -367,30 +367,30 @@ Public Class SeedFwLoader
             Next
         Else
             'Firmware is encrypted
-            EncryptedFWLaptpHandle = System.BitConverter.ToUInt32(Bin, &H100)
-            EncryptedFWHandle = System.BitConverter.ToUInt32(Bin, &H104)
+            EncryptedFWLaptopLength = System.BitConverter.ToUInt32(Bin, &H100)
+            EncryptedFWLength = System.BitConverter.ToUInt32(Bin, &H104)
 
-            ReDim ProgramData(EncryptedFWLaptpHandle - 1)
+            ReDim ProgramData(EncryptedFWLaptopLength - 1)
             For j As Integer = 0 To ProgramData.Length - 1
                 ProgramData(j) = Bin(j + &H108)
             Next
 
-            Dim CIpherTextBytesLaptop As Byte()
+            Dim PlainTextBytesLaptop As Byte()
             Try
-                CIpherTextBytesLaptop = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
+                PlainTextBytesLaptop = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
             Catch ex As Exception
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End Try
 
-            ReDim ProgramData(EncryptedFWHandle - 1)
+            ReDim ProgramData(EncryptedFWLength - 1)
             For j As Integer = 0 To ProgramData.Length - 1
-                ProgramData(j) = Bin(j + &H108 + EncryptedFWLaptpHandle)
+                ProgramData(j) = Bin(j + &H108 + EncryptedFWLaptopLength)
             Next
 
-            Dim CIpherTextBytes As Byte()
+            Dim PlainTextBytes As Byte()
             Try
-                CIpherTextBytes = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
+                PlainTextBytes = AESDecrypt(ProgramData, "FW_PASSWORD_PLACEHOLDER", "FW_SALT_PLACEHOLDER")
             Catch ex As Exception
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
@@ -404,16 +404,16 @@ Public Class SeedFwLoader
                 Return 5
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendDummyCommand(TCP_CONNECTION)
+            ECode_SendFwUpdateRequest = SendDummyCommand(TCP_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 RaiseEvent FwLoadProgress(1, "", 0)
                 Return 1
             End If
 
-            ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(TCP_CONNECTION)
+            ECode_SendFwUpdateRequest = SendFwUpdateRequest(TCP_CONNECTION)
 
-            If ECode_SendFirmwDowmloadRequest > 0 Then
+            If ECode_SendFwUpdateRequest > 0 Then
                 TCP.Disconnect()
                 RaiseEvent FwLoadProgress(0, "Device reboot ...", 0)
 
@@ -430,31 +430,31 @@ Public Class SeedFwLoader
                     End If
                 Loop
 
-                ECode_SendFirmwDowmloadRequest = SendDummyCommand(TCP_CONNECTION)
+                ECode_SendFwUpdateRequest = SendDummyCommand(TCP_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(1, "", 0)
                     Return 1
                 End If
 
-                ECode_SendFirmwDowmloadRequest = SendFwUpdateRequest(TCP_CONNECTION)
+                ECode_SendFwUpdateRequest = SendFwUpdateRequest(TCP_CONNECTION)
 
-                If ECode_SendFirmwDowmloadRequest > 0 Then
+                If ECode_SendFwUpdateRequest > 0 Then
                     RaiseEvent FwLoadProgress(6, "", 0)
                     Return 6
                 End If
 
-            ElseIf ECode_SendFirmwDowmloadRequest < 0 Then
+            ElseIf ECode_SendFwUpdateRequest < 0 Then
                 RaiseEvent FwLoadProgress(8, "", 0)
                 Return 8
             End If
 
             'Send firmware image
             RaiseEvent FwLoadProgress(0, "Start loading ...", 0)
-            For j As Integer = 0 To CIpherTextBytesLaptop.Length - 136 Step 136
-                ECode_SendProgramDataBlock = SendProgramDataBlock(TCP_CONNECTION, CIpherTextBytesLaptop, j)
+            For j As Integer = 0 To PlainTextBytesLaptop.Length - 136 Step 136
+                ECode_SendProgramDataBlock = SendProgramDataBlock(TCP_CONNECTION, PlainTextBytesLaptop, j)
                 If ECode_SendProgramDataBlock = 0 Then
-                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", j / (EncryptedFWLaptpHandle + EncryptedFWHandle) * 100)
+                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", j / (EncryptedFWLaptopLength + EncryptedFWLength) * 100)
                 Else
                     RaiseEvent FwLoadProgress(ECode_SendProgramDataBlock, "", 0)
                     Return ECode_SendProgramDataBlock
@@ -463,10 +463,10 @@ Public Class SeedFwLoader
 
             SendFwUpdateHalfCompletion(TCP_CONNECTION)
 
-            For j As Integer = 0 To CIpherTextBytes.Length - 136 Step 136
-                ECode_SendProgramDataBlock = SendProgramDataBlock(TCP_CONNECTION, CIpherTextBytes, j)
+            For j As Integer = 0 To PlainTextBytes.Length - 136 Step 136
+                ECode_SendProgramDataBlock = SendProgramDataBlock(TCP_CONNECTION, PlainTextBytes, j)
                 If ECode_SendProgramDataBlock = 0 Then
-                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", (j + EncryptedFWLaptpHandle) / (EncryptedFWLaptpHandle + EncryptedFWHandle) * 100)
+                    RaiseEvent FwLoadProgress(0, "Writing firmware ...", (j + EncryptedFWLaptopLength) / (EncryptedFWLaptopLength + EncryptedFWLength) * 100)
                 Else
                     RaiseEvent FwLoadProgress(ECode_SendProgramDataBlock, "", 0)
                     Return ECode_SendProgramDataBlock
