@@ -769,7 +769,7 @@ Public Class SeedFwLoader
     End Function
 
     Private Function AESDecrypt(ByVal CipherData() As Byte, ByVal password As String, ByVal salt As String) As Byte()
-        Dim Iterations As String = 2
+        Dim Iterations As Integer = 2
         Dim KeySize As Integer = 256
         Dim Riv = "IV_PLACEHOLDER16"
         Dim ivStringBytes As Byte() = Encoding.ASCII.GetBytes(ReverseString(Riv))
@@ -778,14 +778,13 @@ Public Class SeedFwLoader
         Dim keyBytes As Byte() = derivedPassword.GetBytes(KeySize / 8)
         Dim symmetricKey As New RijndaelManaged()
         symmetricKey.Mode = CipherMode.CBC
-        Dim Decrypted() As Byte = New Byte() {0, 0}
-        Dim tmp(CipherData.Length - 1) As Byte
-        Dim decryptedByteCount As Integer = 0
+        Dim Header() As Byte = New Byte() {0, 0}
+        Dim Image(CipherData.Length - 1) As Byte
         Using decryptor As ICryptoTransform = symmetricKey.CreateDecryptor(keyBytes, ivStringBytes)
             Using memoryStream As New MemoryStream(CipherData)
                 Using cryptoStream As New CryptoStream(memoryStream, decryptor, CryptoStreamMode.Read)
-                    decryptedByteCount = cryptoStream.Read(Decrypted, 0, Decrypted.Length)
-                    decryptedByteCount = cryptoStream.ReadAtLeast(tmp, tmp.Length, False)
+                    cryptoStream.Read(Header, 0, Header.Length)
+                    cryptoStream.ReadAtLeast(Image, Image.Length, False)
                     memoryStream.Close()
                     cryptoStream.Close()
                 End Using
@@ -794,10 +793,10 @@ Public Class SeedFwLoader
 
         symmetricKey.Clear()
 
-        ID_M = Decrypted(0)
-        MaxCmdLen = Decrypted(1)
+        ID_M = Header(0)
+        MaxCmdLen = Header(1)
 
-        Return tmp
+        Return Image
     End Function
 
     Private Function ReverseString(ByVal stringToReverse As String) As String
